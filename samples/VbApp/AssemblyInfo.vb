@@ -1,0 +1,4 @@
+Imports System.Reflection
+
+<Assembly: AssemblyTitle("VbApp")>
+<Assembly: AssemblyVersion("1.0.*")>
