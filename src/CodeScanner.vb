@@ -20,6 +20,7 @@ Public Class CodeScanner
     Private _curfile As String
     Private _bakdir As String
     Private _bakname As String
+    Private _saveBackup As Boolean
 
     Private _vbnet As Boolean
     Friend _this As String
@@ -88,6 +89,7 @@ Public Class CodeScanner
 
     Public Function StartScan(ByVal saveBackup As Boolean, ByVal saveAfter As Boolean) As Boolean
         TuneLanguage()
+        _saveBackup = saveBackup
         _bakdir = _curproj.FullName
         ' Example: "C:\p\App\App.vbproj" gives the backup folder "C:\p\App\Backup".
         Dim s As String = _bakdir.Substring(0, _bakdir.LastIndexOf("\"))
@@ -206,7 +208,7 @@ Public Class CodeScanner
                         Else
                             _holder = "CommandHolder"
                         End If
-                        SaveBackupCopy(ptd)
+                        If _saveBackup Then SaveBackupCopy(ptd)
 
                         ' Members come first, so the tree and _hclick are filled before handler
                         ' signatures are rewritten. Declarations must be met before

@@ -92,6 +92,14 @@ Public Class ConvertTests
     End Sub
 
     <Fact>
+    Public Sub WithTheBackupBoxUncheckedNoBackupIsWritten()
+        Dim dir As String = CopySample("VbApp")
+        Assert.Equal("Done", TestHost.Convert(Path.Combine(dir, "VbApp.vbproj"), True, False))
+        Assert.False(File.Exists(Path.Combine(dir, "Backup", "Form1.vb")))
+        Assert.Contains("C1.Win.C1Command.C1MainMenu", File.ReadAllText(Path.Combine(dir, "Form1.vb")))
+    End Sub
+
+    <Fact>
     Public Sub AFormWithACommandHolderKeepsIt()
         Dim dir As String = CopySample("VbApp")
         Dim file As String = Path.Combine(dir, "Form1.vb")
