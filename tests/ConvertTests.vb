@@ -37,6 +37,10 @@ Public Class ConvertTests
         InOrder(form, "Me.ToolBar1.CommandLinks.Add(Me.ToolBarButton1)", "Me.ToolBar1.CommandLinks.Add(Me.ToolBarButton2)")
         Assert.Contains("Me.CommandHolder.SetC1ContextMenu(Me.TextBox1,Me.ContextMenu1)", form)
         Assert.Contains("(ByVal sender As System.Object, ByVal e As C1.Win.C1Command.ClickEventArgs) Handles cmd_MenuItem2.Click", form)
+        ' Handles lists over a line break are followed; handlers of other controls keep theirs.
+        Assert.Contains("(ByVal sender As System.Object, ByVal e As C1.Win.C1Command.ClickEventArgs) Handles cmd_MenuItem4.Click, _", form)
+        Assert.Contains("(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click", form)
+        Assert.Contains("(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load", form)
 
         ' An item with no Click handler stays a plain link with no command.
         Assert.DoesNotContain("cmd_MenuItem3", form)
