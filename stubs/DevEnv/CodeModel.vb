@@ -218,7 +218,8 @@ Public Module CodeModel
             If s(i) = "#"c Or String.CompareOrdinal(s, i, "//", 0, 2) = 0 Then
                 e = s.IndexOf(vbLf, i)
             ElseIf String.CompareOrdinal(s, i, "/*", 0, 2) = 0 Then
-                e = s.IndexOf("*/", i + 2) + 2
+                e = s.IndexOf("*/", i + 2)
+                If e >= 0 Then e += 2
             ElseIf s(i) = """"c Or s(i) = "'"c Then
                 Dim verbatim As Boolean = i > 0 AndAlso s(i - 1) = "@"c
                 e = i + 1
@@ -228,7 +229,7 @@ Public Module CodeModel
                 End While
                 e += 1
             End If
-            If e < i Then e = b.Length
+            If e < 0 Then e = b.Length
             For k As Integer = i To Math.Min(e, b.Length) - 1
                 If b(k) <> vbLf Then b(k) = " "c
             Next
