@@ -15,8 +15,9 @@ Public Module TestHost
     ''' <summary>A fresh copy of samples/name; returns its folder.</summary>
     Public Function CopySample(ByVal name As String) As String
         Dim target As String = Path.Combine(Path.GetTempPath(), "c1conv-" + Guid.NewGuid().ToString("N"))
-        For Each file As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", name), "*", SearchOption.AllDirectories)
-            Dim copy As String = Path.Combine(target, file.Substring(file.IndexOf(name) + name.Length + 1))
+        Dim source As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", name)
+        For Each file As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            Dim copy As String = Path.Combine(target, file.Substring(source.Length + 1))
             Directory.CreateDirectory(Path.GetDirectoryName(copy))
             IO.File.Copy(file, copy)
         Next
