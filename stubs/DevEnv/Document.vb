@@ -47,8 +47,13 @@ Public Class Document
         _changed = True
     End Sub
 
-    ''' <summary>Points after the range move back; points inside it go to its start.</summary>
-    Public Sub Remove(ByVal from As Integer, ByVal upTo As Integer)
+    ''' <summary>
+    ''' Removes the text between two offsets, in either order. Points after it move back; points
+    ''' inside it go to its start.
+    ''' </summary>
+    Public Sub Remove(ByVal a As Integer, ByVal b As Integer)
+        Dim from As Integer = Math.Min(a, b)
+        Dim upTo As Integer = Math.Max(a, b)
         Text = Text.Remove(from, upTo - from)
         For Each p As Point In LivePoints()
             If p.Offset >= upTo Then
@@ -58,6 +63,12 @@ Public Class Document
             End If
         Next
         _changed = True
+    End Sub
+
+    ''' <summary>Replaces the text between two offsets, in either order.</summary>
+    Public Sub Replace(ByVal a As Integer, ByVal b As Integer, ByVal s As String)
+        Remove(a, b)
+        Insert(Math.Min(a, b), s)
     End Sub
 
     Private Function LivePoints() As List(Of Point)
@@ -70,8 +81,9 @@ Public Class Document
         Return live
     End Function
 
-    Public Function GetText(ByVal from As Integer, ByVal upTo As Integer) As String
-        Return Text.Substring(from, upTo - from).Replace(vbLf, _newLine)
+    ''' <summary>The text between two offsets, in either order.</summary>
+    Public Function GetText(ByVal a As Integer, ByVal b As Integer) As String
+        Return Text.Substring(Math.Min(a, b), Math.Abs(b - a)).Replace(vbLf, _newLine)
     End Function
 
     Public Function LineStart(ByVal offset As Integer) As Integer
@@ -123,20 +135,15 @@ Public Class Point
     End Sub
 
     Public Sub Delete(ByVal pointOrCount As Object)
-        Dim e As Integer = Other(pointOrCount)
-        _doc.Remove(Math.Min(Offset, e), Math.Max(Offset, e))
+        _doc.Remove(Offset, Other(pointOrCount))
     End Sub
 
     Public Function GetText(ByVal pointOrCount As Object) As String
-        Dim e As Integer = Other(pointOrCount)
-        Return _doc.GetText(Math.Min(Offset, e), Math.Max(Offset, e))
+        Return _doc.GetText(Offset, Other(pointOrCount))
     End Function
 
     Public Sub ReplaceText(ByVal pointOrCount As Object, ByVal text As String, ByVal flags As Integer)
-        Dim e As Integer = Other(pointOrCount)
-        Dim from As Integer = Math.Min(Offset, e)
-        _doc.Remove(from, Math.Max(Offset, e))
-        _doc.Insert(from, text)
+        _doc.Replace(Offset, Other(pointOrCount), text)
     End Sub
 
     ''' <summary>
@@ -163,8 +170,7 @@ Public Class Point
         Dim i As Integer = Find(pattern, options, Math.Min(Offset, point.Offset))
         Dim found As Boolean = False
         While i >= 0 AndAlso i + pattern.Length <= last.Offset
-            _doc.Remove(i, i + pattern.Length)
-            _doc.Insert(i, replace)
+            _doc.Replace(i, i + pattern.Length, replace)
             found = True
             i = Find(pattern, options, i + replace.Length)
         End While
