@@ -11,6 +11,7 @@ Public Class CodeScanner
 
     Private _toolbar As String
     Private _imagelist As String
+    Private _toolbarimages As Boolean 'toolbar's deleted ImageList line named _imagelist
     Private _holder As String
     Private _holderPoint As EditPoint
     Private _tree As TreeStorage
@@ -141,6 +142,7 @@ Public Class CodeScanner
         _mainmenu = "none"
         _toolbar = ""
         _imagelist = ""
+        _toolbarimages = False
         _tree.Clear()
         _mainadded = False
         _cmdHolder = HolderEnum.hNone
@@ -289,6 +291,11 @@ Public Class CodeScanner
             ElseIf FindLineText(ptd, _this + "Controls.AddRange") Then
                 ProcessAddToControls(ptd)
             ElseIf FindLineText(ptd, _this + "Menu =") Then
+                ProcessHolderEndInit(ptd)
+            ElseIf FindLineText(ptd, _this + "ResumeLayout(") And _cmdHolder = HolderEnum.hProps Then
+                ' No "Menu =" line has written EndInit: it goes on a new line before ResumeLayout.
+                ptd.Insert(vbCrLf)
+                ptd.LineUp(1)
                 ProcessHolderEndInit(ptd)
             Else
                 ScanPropsLine(ptd, ptf)
@@ -862,7 +869,7 @@ Public Class CodeScanner
         _tree.SortTree()
         For i = 0 To _tree.Count - 1
             el = CType(_tree(i), MenuElement)
-            If el.Kind = VarClassEnum.vcToolBtn Then
+            If el.Kind = VarClassEnum.vcToolBtn And el.Parent = name Then
                 StartPt.Insert(vbCrLf)
                 StartPt.Indent(Nothing, _indent)
                 StartPt.Insert(_this + name + ".CommandLinks.Add(" + _this + el.Name + ")" + _sm)
@@ -888,6 +895,7 @@ Public Class CodeScanner
             ElseIf FindLineText(StartPt, ".DropDownArrows") Then
                 DeleteLine(StartPt, False)
             ElseIf FindLineText(StartPt, ".ImageList") Then
+                _toolbarimages = FindLineText(StartPt, _this + _imagelist)
                 DeleteLine(StartPt, False)
             ElseIf FindLineText(StartPt, ".ShowToolTips") Then
                 DeleteLine(StartPt, False)
@@ -1084,8 +1092,8 @@ Public Class CodeScanner
 
         If _imagelist > "" Then
             ' The holder takes the ImageList only if the toolbar assigned that list at or after
-            ' this point. ChangeToolBar deletes the toolbar's own ImageList line.
-            If FindText(StartPt, _this + _toolbar + ".ImageList = " + _this + _imagelist) Then
+            ' this point, or in the line that ChangeToolBar has just deleted.
+            If _toolbarimages Or FindText(StartPt, _this + _toolbar + ".ImageList = " + _this + _imagelist) Then
                 StartPt.Indent(Nothing, _indent)
                 StartPt.Insert(_this + _holder + ".ImageList = " + _this + _imagelist + _sm + vbCrLf)
             End If
@@ -1104,9 +1112,10 @@ Public Class CodeScanner
     End Sub
 
     ''' <summary>
-    ''' Triggered by the "Menu =" line of InitializeComponent, whose text is removed. EndInit is
-    ''' only written once the holder's properties have been emitted (hProps). If no
-    ''' Controls.AddRange took the main menu, a new AddRange line for it is added here.
+    ''' Triggered by the "Menu =" line of InitializeComponent, whose text is removed, or else by an
+    ''' empty line put before the form's ResumeLayout. EndInit is only written once the holder's
+    ''' properties have been emitted (hProps). If no Controls.AddRange took the main menu, a new
+    ''' AddRange line for it is added here.
     ''' </summary>
     Private Sub ProcessHolderEndInit(ByVal StartPt As EditPoint)
         Dim tmp As EditPoint = StartPt.CreateEditPoint()
@@ -1123,7 +1132,7 @@ Public Class CodeScanner
             End If
             _cmdHolder = HolderEnum.hEndInit
         End If
-        If Not _mainadded Then
+        If Not _mainadded And _mainmenu <> "none" Then
             StartPt.EndOfLine()
             StartPt.Insert(vbCrLf)
             StartPt.Indent(Nothing, _indent)

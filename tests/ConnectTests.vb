@@ -61,8 +61,8 @@ Public Class ConnectTests
                  checkedCount = list.CheckedItems.Count
                  enabled = Find(Of Button)(dialog, "btnStep2").Enabled
              End Sub)
-        Assert.Equal({"Form1.vb", "Forms\Form2.vb"}, files)
-        Assert.Equal(2, checkedCount)
+        Assert.Equal({"Form1.vb", "Forms\Form2.vb", "Forms\ToolForm.vb"}, files)
+        Assert.Equal(3, checkedCount)
         Assert.True(enabled)
     End Sub
 

@@ -53,6 +53,15 @@ Public Class ConvertTests
         Assert.Contains("Me.cmd_ToolBarButton2.Pressed = True", form)
         Assert.Contains("Me.CommandHolder.ImageList = Me.ImageList1", form)
 
+        ' Two toolbars and no main menu: each toolbar links its own buttons, the first one hands
+        ' its image list to the holder, and EndInit comes before ResumeLayout.
+        Dim tools As String = File.ReadAllText(Path.Combine(dir, "Forms", "ToolForm.vb"))
+        Assert.Equal(2, Count(tools, ".CommandLinks.Add("))
+        Assert.Contains("Me.ToolBar1.CommandLinks.Add(Me.ToolBarButton1)", tools)
+        Assert.Contains("Me.ToolBar2.CommandLinks.Add(Me.ToolBarButton2)", tools)
+        Assert.Contains("Me.CommandHolder.ImageList = Me.ImageList1", tools)
+        InOrder(tools, "Me.CommandHolder.Owner = Me", "CType(Me.CommandHolder, System.ComponentModel.ISupportInitialize).EndInit()", "Me.ResumeLayout(False)")
+
         Assert.Equal(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", "VbApp", "Form1.vb")), File.ReadAllText(Path.Combine(dir, "Backup", "Form1.vb")))
         Assert.True(File.Exists(Path.Combine(dir, "Backup", "Forms", "Form2.vb")))
         Assert.Contains("<Reference Include=""C1.Win.C1Command"">", File.ReadAllText(Path.Combine(dir, "VbApp.vbproj")))
