@@ -1058,8 +1058,9 @@ Public Class CodeScanner
     End Sub
 
     ''' <summary>
-    ''' Runs only for a holder created here (hCreated) or already present (hExists). A created
-    ''' holder gets its name banner and its Owner line once, then moves to hProps.
+    ''' Runs only for a holder created here (hCreated) or already present (hExists), once. A created
+    ''' holder gets its name banner and its Owner line, then moves to hProps; a present one, which
+    ''' has its own EndInit, moves to hEndInit.
     ''' </summary>
     Private Sub AddCommandHolder(ByRef StartPt As EditPoint)
         If _cmdHolder <> HolderEnum.hCreated And _cmdHolder <> HolderEnum.hExists Then
@@ -1108,6 +1109,8 @@ Public Class CodeScanner
             End If
             StartPt.EndOfLine()
             _cmdHolder = HolderEnum.hProps
+        Else
+            _cmdHolder = HolderEnum.hEndInit
         End If
     End Sub
 
@@ -1400,7 +1403,7 @@ Public Class CodeScanner
 
     ''' <summary>
     ''' Holder progression: hNone, then hDeclared, hCreated, hProps, hEndInit. hExists means the
-    ''' file already had a holder.
+    ''' file already had a holder; it too ends at hEndInit once its commands are added.
     ''' </summary>
     Private Enum HolderEnum
         hNone = 0
