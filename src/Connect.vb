@@ -66,8 +66,6 @@ Public Class Connect
 			' Commands and toolbar controls are registered only in the UI setup connect mode;
 			' other load modes just keep the references.
 			If connectMode = Extensibility.ext_ConnectMode.ext_cm_UISetup Then
-				Dim objAddIn As EnvDTE.AddIn = CType(addInInst, EnvDTE.AddIn)
-
 				' Any failure during registration is swallowed, so the command can end up missing
 				' without an error shown.
 				Try
@@ -99,7 +97,7 @@ Public Class Connect
 					'
 					'   Add a command to the Commands collection:
 					'
-					Dim cmd As EnvDTE.Command = applicationObject.Commands.AddNamedCommand(objAddIn, "C1CommandConverter", "Convert to C1Command...", "Converter for ComponentOne Menus and Toolbars for .NET", True, 0, Nothing, CType(EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled, Integer))
+					Dim cmd As EnvDTE.Command = applicationObject.Commands.AddNamedCommand(addInInstance, "C1CommandConverter", "Convert to C1Command...", "Converter for ComponentOne Menus and Toolbars for .NET", True, 0, Nothing, CType(EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled, Integer))
 
 					' Position 1 puts the control first on the Tools bar.
 					cmd.AddControl(applicationObject.CommandBars.Item("Tools"), 1)
@@ -130,9 +128,7 @@ Public Class Connect
 					' explicit Dispose.
 					frm.ShowDialog()
 					frm.Dispose()
-				Else
 				End If
-			Else
 			End If
 		End Sub
 
