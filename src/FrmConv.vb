@@ -16,7 +16,7 @@ Public Class FrmConv
 	End Sub
 
 	Private _dteob As EnvDTE._DTE
-	Private _cs As CodeScanner
+	Private _scanner As CodeScanner
 
 #End Region
 	Private Sub btnStep2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStep2.Click
@@ -27,11 +27,11 @@ Public Class FrmConv
 		For i = FileCodeList.Items.Count - 1 To 0 Step -1
 			'Can you use the GetItemCheckState(0) method also to obtain the check state of the item or you can use the  checked property to test if the item is selected or not:
 
-			If FileCodeList.GetItemCheckState(i) = 0 Then
-				_cs._srcfiles.Remove(FileCodeList.Items.Item(i))
+			If FileCodeList.GetItemCheckState(i) = System.Windows.Forms.CheckState.Unchecked Then
+				_scanner._srcfiles.Remove(FileCodeList.Items.Item(i))
 			End If
 		Next
-		If _cs.StartScan(chkBackup.Checked, chkSave.Checked) Then
+		If _scanner.StartScan(chkBackup.Checked, chkSave.Checked) Then
 			LabelCallback.Text = "Done"
 			' The button is disabled only after a successful scan; on failure it stays enabled
 			' and a retry uses the already pruned file set.
@@ -41,11 +41,11 @@ Public Class FrmConv
 	End Sub
 
 	Private Sub FrmConv_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-		_cs = New CodeScanner(_dteob, LabelCallback)
-		If _cs.CheckActiveSolution() Then
+		_scanner = New CodeScanner(_dteob, LabelCallback)
+		If _scanner.CheckActiveSolution() Then
 			''now feed form with a list of our matching file found
 			Dim d As DictionaryEntry
-			For Each d In _cs._srcfiles
+			For Each d In _scanner._srcfiles
 				FileCodeList.Items.Add(CStr(d.Key), True)
 			Next
 			' The convert button is enabled only when an active solution was found.
