@@ -80,10 +80,10 @@ Public Class CodeScanner
                     _srcfiles.Add(_subfolder + pi.Name, pi)
                 End If
             ElseIf pi.ProjectItems.Count > 0 Then
-                Dim tmp As Object = _subfolder
+                Dim parent As String = _subfolder
                 _subfolder = _subfolder + pi.Name + "\"
                 ScanProjectItems(pi.ProjectItems)
-                _subfolder = CStr(tmp)
+                _subfolder = parent
             End If
         Next pi
     End Sub
@@ -103,7 +103,7 @@ Public Class CodeScanner
 
         Dim pair As DictionaryEntry
         Dim pi As ProjectItem
-        Dim path As Object
+        Dim path As String
         For Each pair In _srcfiles
             pi = CType(pair.Value, ProjectItem)
             ' An item open in the view this GUID names stops the whole scan. Files handled earlier
@@ -117,8 +117,8 @@ Public Class CodeScanner
             ' "Backup\Forms\Form1.vb", and its folder is created first.
             _bakname = _bakdir + "\" + CType(pair.Key, String)
             path = _bakname.Substring(0, _bakname.LastIndexOf("\"))
-            If Not System.IO.Directory.Exists(CStr(path)) Then
-                System.IO.Directory.CreateDirectory(CStr(path))
+            If Not System.IO.Directory.Exists(path) Then
+                System.IO.Directory.CreateDirectory(path)
             End If
             ' Per-file state is cleared so the tree and holder state of one form don't carry into
             ' the next.
@@ -175,8 +175,7 @@ Public Class CodeScanner
         Dim ep As EditPoint = pt.CreateEditPoint()
         ep.EndOfDocument()
         Dim sw As New System.IO.StreamWriter(_bakname)
-        Dim s As String = pt.GetText(ep)
-        sw.Write(s)
+        sw.Write(pt.GetText(ep))
         sw.Flush()
         sw.Close()
     End Sub
@@ -193,13 +192,12 @@ Public Class CodeScanner
             Callback("Element " + el.Name)
 
             Select Case el.Kind
-                Case (vsCMElement.vsCMElementClass)
+                Case vsCMElement.vsCMElementClass
+                    Dim cc As CodeClass = CType(el, CodeClass)
                     ' Or evaluates both IsDerivedFrom calls. Only forms and user controls are
                     ' converted.
-                    If CType(el, CodeClass).IsDerivedFrom("System.Windows.Forms.Form") Or CType(el, CodeClass).IsDerivedFrom("System.Windows.Forms.UserControl") Then
-                        Dim cc As CodeClass = CType(el, CodeClass)
+                    If cc.IsDerivedFrom("System.Windows.Forms.Form") Or cc.IsDerivedFrom("System.Windows.Forms.UserControl") Then
                         Dim ptd As EditPoint = cc.StartPoint.CreateEditPoint()
-                        Dim ptf As EditPoint = cc.EndPoint.CreateEditPoint()
                         ' FindText searches from the class start to the end of the document. If a
                         ' C1CommandHolder is already present, its name is reused and no new holder
                         ' is declared or created. Otherwise a new one named "CommandHolder" is
@@ -655,7 +653,7 @@ Public Class CodeScanner
     ''' left on the block's last line so the caller's LineDown reaches the next object.
     ''' </summary>
     Private Sub ChangeSubMenu(ByRef StartPt As EditPoint, ByVal name As String)
-        While (1)
+        While True
             StartPt.StartOfLine()
             If FindName(StartPt) <> name Then
                 StartPt.LineUp()
@@ -700,7 +698,7 @@ Public Class CodeScanner
         Dim tmp As EditPoint
         Dim s As String
 
-        While 1
+        While True
             StartPt.StartOfLine()
             If FindName(StartPt) <> name Then
                 StartPt.LineUp()
@@ -785,7 +783,6 @@ Public Class CodeScanner
     End Sub
 
     Private Sub ChangeContextMenu(ByRef StartPt As EditPoint, ByVal name As String)
-        Dim tmp As EditPoint = StartPt.CreateEditPoint()
         If FindLineText(StartPt, "AddRange") Then
             DeleteLine(StartPt, True)
             Dim el As MenuElement
@@ -967,7 +964,7 @@ Public Class CodeScanner
     ''' "Me.cmd_ToolBarButton1.Text".
     ''' </summary>
     Private Sub ChangeToolBtn(ByRef StartPt As EditPoint, ByVal name As String)
-        Dim tmp As EditPoint = StartPt.CreateEditPoint()
+        Dim tmp As EditPoint
 
         StartPt.LineUp(1)
         StartPt.EndOfLine()
@@ -1181,16 +1178,13 @@ Public Class CodeScanner
     ''' at the line start.
     ''' </summary>
     Private Function FindLineText(ByVal pt As EditPoint, ByVal text As String) As Boolean
-        Dim tmp As String = GetLineText(pt)
-        Return tmp.IndexOf(text) >= 0
+        Return GetLineText(pt).IndexOf(text) >= 0
     End Function
 
     Private Function GetLineText(ByVal pt As EditPoint) As String
         Dim tmp As EditPoint = pt.CreateEditPoint()
         tmp.EndOfLine()
-        Dim s As String = pt.GetText(tmp)
-
-        Return s
+        Return pt.GetText(tmp)
     End Function
 
     ''' <summary>
@@ -1306,7 +1300,7 @@ Public Class CodeScanner
         pt.Delete(ptf)
     End Sub
 
-    Private Function Quoted(ByVal text As String)
+    Private Function Quoted(ByVal text As String) As String
         Return """" + text + """"
     End Function
 
