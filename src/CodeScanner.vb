@@ -375,19 +375,19 @@ Public Class CodeScanner
 
         Dim i As Integer
         Dim el As MenuElement
-        Dim sb As String
-        Dim found As Integer
+        Dim line As String
+        Dim at As Integer
         Dim ed As EditPoint
         Dim tr As TextRanges
         For i = 0 To ar.Length - 1
-            Dim tmp As String
+            Dim itemName As String
             ' Each entry must begin with _this after trimming; those characters are cut off to get
             ' the bare name.
-            tmp = ar(i).Trim().Substring(_this.Length)
-            el = _tree.FindByName(tmp)
+            itemName = ar(i).Trim().Substring(_this.Length)
+            el = _tree.FindByName(itemName)
             If el Is Nothing Then
                 el = New MenuElement()
-                el.Name = tmp
+                el.Name = itemName
                 el.Kind = VarClassEnum.vcMenuItem
                 el.Parent = name
                 _tree.Add(el)
@@ -399,17 +399,17 @@ Public Class CodeScanner
             ptf = pt.CreateEditPoint()
             ' FindPattern searches from the declaration to the end of the document and takes the
             ' first match.
-            If ptf.FindPattern(_this + tmp + ".Index =", 0, ed, tr) Then
-                sb = GetLineText(ptf)
+            If ptf.FindPattern(_this + itemName + ".Index =", 0, ed, tr) Then
+                line = GetLineText(ptf)
                 ' 8 is the length of ".Index =". Example: "Me.MenuItem2.Index = 1" leaves " 1",
                 ' and Integer.Parse accepts the surrounding spaces. In C# the trailing ";" is
                 ' removed first. Index stays 0 when no such line is found.
-                found = sb.IndexOf(".Index =")
-                sb = sb.Substring(found + 8)
+                at = line.IndexOf(".Index =")
+                line = line.Substring(at + 8)
                 If Not _vbnet Then
-                    sb = sb.Substring(0, sb.Length - 1)
+                    line = line.Substring(0, line.Length - 1)
                 End If
-                el.Index = Integer.Parse(sb)
+                el.Index = Integer.Parse(line)
             End If
         Next i
     End Sub
@@ -424,7 +424,7 @@ Public Class CodeScanner
 
         Dim name As String
         Dim objkind As VarClassEnum
-        Dim hpt As EditPoint, hind As String
+        Dim hpt As EditPoint, handler As String
         If _vbnet Then
             While ptd.LessThan(ptf)
                 ptd.StartOfLine()
@@ -456,9 +456,9 @@ Public Class CodeScanner
             End While
         Else
             Dim tmp As EditPoint
-            For Each hind In _hclick
+            For Each handler In _hclick
                 tmp = ptd.CreateEditPoint()
-                tmp.ReplacePattern(ptf, hind + "(object sender, System.EventArgs e)", hind + "(object sender, C1.Win.C1Command.ClickEventArgs e)", 0)
+                tmp.ReplacePattern(ptf, handler + "(object sender, System.EventArgs e)", handler + "(object sender, C1.Win.C1Command.ClickEventArgs e)", 0)
             Next
         End If
     End Sub
@@ -636,13 +636,13 @@ Public Class CodeScanner
 
             If _vbnet Then
                 ptf.StartOfDocument()
-                Dim tmp2 As EditPoint = ptf.CreateEditPoint()
-                tmp2.EndOfDocument()
+                Dim docEnd As EditPoint = ptf.CreateEditPoint()
+                docEnd.EndOfDocument()
                 ' Visual Basic only. Every " name.Click" in the document becomes "
                 ' cmd_name.Click", so Handles clauses now point at the new command. The leading
                 ' space keeps "Me.name.Click" from matching, because there a dot comes before the
                 ' name.
-                ptf.ReplacePattern(tmp2, " " + name + ".Click", " cmd_" + name + ".Click", 0)
+                ptf.ReplacePattern(docEnd, " " + name + ".Click", " cmd_" + name + ".Click", 0)
             End If
         End If
     End Sub
@@ -661,9 +661,9 @@ Public Class CodeScanner
             End If
 
             If FindLineText(StartPt, ".Index =") Then
-                Dim tmp2 As EditPoint = StartPt.CreateEditPoint()
-                tmp2.EndOfLine()
-                StartPt.ReplaceText(tmp2, _this + name + ".Command = " + _this + "sub_" + name + _sm, vsEPReplaceTextOptions.vsEPReplaceTextAutoformat)
+                Dim lineEnd As EditPoint = StartPt.CreateEditPoint()
+                lineEnd.EndOfLine()
+                StartPt.ReplaceText(lineEnd, _this + name + ".Command = " + _this + "sub_" + name + _sm, vsEPReplaceTextOptions.vsEPReplaceTextAutoformat)
                 StartPt.LineDown()
             ElseIf FindLineText(StartPt, "MenuItems.Add") Then
                 DeleteLine(StartPt, True)
@@ -1225,15 +1225,15 @@ Public Class CodeScanner
 
         tmp.EndOfLine()
         Dim s As String = pt.GetText(tmp)
-        Dim bg As Integer, nb As Integer
-        bg = s.IndexOf("Handles ")
-        If bg < 0 Then Return ""
-        nb = s.IndexOf(".Click")
-        If nb < 0 Then Return ""
+        Dim handlesAt As Integer, clickAt As Integer
+        handlesAt = s.IndexOf("Handles ")
+        If handlesAt < 0 Then Return ""
+        clickAt = s.IndexOf(".Click")
+        If clickAt < 0 Then Return ""
         ' 8 is the length of "Handles ". Example: "... As System.EventArgs) Handles
         ' cmd_MenuItem1.Click" gives "cmd_MenuItem1". With several handled events, only the name
         ' before the first ".Click" is returned.
-        Return s.Substring(bg + 8, nb - bg - 8)
+        Return s.Substring(handlesAt + 8, clickAt - handlesAt - 8)
     End Function
 
     Private Function GetKind(ByVal name As String) As VarClassEnum
@@ -1323,12 +1323,12 @@ Public Class CodeScanner
     ' Class for menuelements sorting
     Private Class MenuElement
 
+        Public Name As String
+        Public Kind As VarClassEnum = VarClassEnum.vcNone
         ''' <summary>
         ''' Parent is "Form" for top-level menus and toolbars, and "Unknown" for items declared
         ''' before any AddRange listed them.
         ''' </summary>
-        Public Name As String
-        Public Kind As VarClassEnum = VarClassEnum.vcNone
         Public Parent As String = String.Empty
         Public Index As Integer = 0
         Public HasCommand As Boolean = False
